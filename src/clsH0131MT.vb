@@ -43,7 +43,7 @@ Public Class clsH0131MT
 
         ' StartupPath is the executable's folder, so the INI folder must sit beside it whatever
         ' the working directory is.
-        strXmlfileName = System.Windows.Forms.Application.StartupPath & "\INI\H0131MT.xml"
+        strXmlfileName = System.Windows.Forms.Application.StartupPath & "\INI\H0131MT_レストラン商品ジャーナル取込.xml"
 
 
         '書き込むファイルが既に存在している場合は、上書きする

@@ -408,7 +408,7 @@ Module modH0131MT
 
         strSQL = strSQL & "    where  NVL(TANMATU ,' ') = 'MATE' "
         strSQL = strSQL & "      AND  NVL(OPEN_SW ,0) = 0 "
-        If gobjH0131MT.mudtH0103MT_XmlIni.XmlKaisya <> "0" Then
+        If gobjH0131MT.H0103MTXml初期設定.XmlKaisya <> "0" Then
             strSQL = strSQL & "   AND KAISYA = " & gintIni会社.ToString
         End If
 
@@ -598,9 +598,9 @@ Module modH0131MT
             If Len(strFileName) = 24 Then
 
                 If Right(strFileName, 18) = "REN-RESTSYOHIN.TXT" Then
-                    datFTime = FileDateTime(str保存フォルダ名 & "\" & strFileName)
+                    datFTime = FileDateTime(str保存フォルダ名 & "\" & strRet)
                     If datFTime < DateAdd("d", -365, Now) Then
-                        Kill(str保存フォルダ名 & "\" & strFileName)
+                        Kill(str保存フォルダ名 & "\" & strRet)
                     End If
                 End If
             End If
@@ -1694,6 +1694,7 @@ UpCHECK_ERR:
                             Exit Do
                         End If
                         stmWriter = New StreamWriter(strDestFile, True, System.Text.Encoding.UTF8)
+                        stmWriter.NewLine = vbCrLf
                     End If
                     strWorkDestFile = strDestFile
 
