@@ -60,10 +60,7 @@ Namespace clsCommDB
         Public Function pfc共通開始(ByVal blnLog As Boolean) As Boolean
             Dim strXmlfileName As String = mstrPATH & "\INI\初期設定.xml"
 
-            If System.IO.File.Exists(strXmlfileName) = False Then
-                Return False
-            End If
-            Try
+            Try                 'ファイルなしも読込み失敗も False
                 Using sr As New System.IO.StreamReader(strXmlfileName, System.Text.Encoding.GetEncoding("Shift_JIS"))
                     Xml初期設定 = DirectCast(New System.Xml.Serialization.XmlSerializer(GetType(XmlIniData)).Deserialize(sr), XmlIniData)
                 End Using
