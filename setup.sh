@@ -3,7 +3,7 @@
 # database h0131mt, its user and the schema when absent, and builds the program (CONFIGURATION, default Release).
 set -euo pipefail
 cd "$(dirname "$0")"
-packages="mono-devel libmono-system-windows-forms4.0-cil mariadb-server xvfb xauth"
+packages="mono-devel libmono-system-windows-forms4.0-cil mariadb-server xvfb xauth fonts-droid-fallback"
 missing=$(for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || echo "$p"; done)
 if [ -n "$missing" ]; then
   apt-get update -qq
