@@ -265,16 +265,14 @@ Module modH0131MT
             mstrフルパス保存エラーファイル名 = mstr保存フォルダ名 & "\"
             mstrフルパス保存エラーファイル名 = mstrフルパス保存エラーファイル名 & "E_" & Format(Now, "yyMMdd") & "REN-RestSyohin.txt"
 
-            If blnSAVE = False Then
+            '日付の確認(削除する日は全レジの保存フォルダー)
+            If blnSAVE OrElse gobjH0131MT.H0131MTXml初期設定.XmlLastDelDate <> Format(Now, "yyyyMMdd") Then
                 blnSAVE = True
-                '日付の確認
-                If gobjH0131MT.H0131MTXml初期設定.XmlLastDelDate <> Format(Now, "yyyyMMdd") Then
-                    'データ削除
-                    Call sb保存ファイル削除(mstr保存フォルダ名)
+                'データ削除
+                Call sb保存ファイル削除(mstr保存フォルダ名)
 
-                    gobjH0131MT.H0131MTXml初期設定.XmlLastDelDate = Format(Now, "yyyyMMdd")
-                    gobjH0131MT.subH0131MTXML初期設定_WRITE()
-                End If
+                gobjH0131MT.H0131MTXml初期設定.XmlLastDelDate = Format(Now, "yyyyMMdd")
+                gobjH0131MT.subH0131MTXML初期設定_WRITE()
             End If
 
             If Dir(mstrフルパス受信ファイル名, FileAttribute.Normal) <> "" Then     '受信ファイル有り
@@ -282,8 +280,9 @@ Module modH0131MT
                     mstr会社 = g受信ファイル(lngREGCnt).lngKAISYA
                     mstr店舗 = g受信ファイル(lngREGCnt).lngTENPO
 
-                    Call fc商品マスター更新()
-                    Call sb受信ファイル削除()
+                    If fc商品マスター更新() Then
+                        Call sb受信ファイル削除()
+                    End If
                 End If
 
                 If mlngErrCnt = 0 Then
@@ -714,6 +713,7 @@ Module modH0131MT
             End Using
             fc商品マスター更新 = True
         Catch ex As Exception
+            mlngErrCnt = mlngErrCnt + 1
             Call Psbログ出力ERR("fc商品マスター更新  " & ex.Message)
         Finally
             If Not stmWriter Is Nothing Then
@@ -1121,7 +1121,7 @@ UpCHECK_ERR:
 
 
     End Sub
-    Private Sub sb商品新規()
+    Private Function sb商品新規() As Boolean
         Dim blnRet As Boolean
         Dim rowDB As DataRow
         Dim strSQL As String
@@ -1138,9 +1138,10 @@ UpCHECK_ERR:
         gobjSYOHN.mstrSyohnPR_PGMID = "H0131MT"            'PGM_ID
 
         blnRet = gobjSYOHN.fnc商品_新規()
-    End Sub
+        Return blnRet
+    End Function
 
-    Private Sub sb商品更新()
+    Private Function sb商品更新() As Boolean
         Dim blnRet As Boolean
 
         Call sb商品項目セット()
@@ -1160,8 +1161,8 @@ UpCHECK_ERR:
 
             blnRet = .fnc商品_変更()
         End With
-
-    End Sub
+        Return blnRet
+    End Function
 
     Private Function fc商品テーブル更新() As Boolean
 
@@ -1187,7 +1188,7 @@ UpCHECK_ERR:
                         mint直前部門 = mtypRestSyohn.var部門コード
                         mint直前部門変換後 = gobjSName.mudtSNAME(intCnt).mlngSUB
                         mtypRestSyohn.var部門コード = mint直前部門変換後
-
+                        Exit For
                     End If
                 Next
 
@@ -1197,19 +1198,19 @@ UpCHECK_ERR:
         strChr = ""
 
         If mtypRestSyohn.var税込売価 <> 0 And
-           mtypRestSyohn.var税抜売価 = 0 Then
+           Val(mtypRestSyohn.var税抜売価) = 0 Then
             dblTemp = fc税抜価格計算(mtypRestSyohn.var税込売価, 0, mtypRestSyohn.var税コード1の税率)
             mtypRestSyohn.var税抜売価 = dblTemp
         End If
 
         If mtypRestSyohn.var税込原価 <> 0 And
-           mtypRestSyohn.var税抜原価 = 0 Then
+           Val(mtypRestSyohn.var税抜原価) = 0 Then
             dblTemp = fc税抜価格計算(mtypRestSyohn.var税込原価, 2, mtypRestSyohn.var税コード原価の税率)
             mtypRestSyohn.var税抜原価 = dblTemp
         End If
 
         If mtypRestSyohn.var売単価2税込 <> 0 And
-           mtypRestSyohn.var売単価2税抜 = 0 Then
+           Val(mtypRestSyohn.var売単価2税抜) = 0 Then
             dblTemp = fc税抜価格計算(mtypRestSyohn.var売単価2税込, 0, mtypRestSyohn.var税コード2の税率)
             mtypRestSyohn.var売単価2税抜 = dblTemp
         End If
@@ -1258,14 +1259,17 @@ UpCHECK_ERR:
                 blnRet = .fnc商品_get()
                 If blnRet = False Then
 
-                    Call sb商品新規()
+                    blnRet = sb商品新規()
                     strRet = "Insert"
 
                 Else        '既存データあり
 
-                    Call sb商品更新()
+                    blnRet = sb商品更新()
                     strRet = "Update"
 
+                End If
+                If blnRet = False Then
+                    Return False
                 End If
                 mlngRecCnt = mlngRecCnt + 1
                 Write_Log("fc商品テーブル更新", "  Syohn " & strRet & "  商品 " & mtypRestSyohn.var商品コード & "  店舗 " & rowWork2("CD"))
@@ -1294,6 +1298,9 @@ UpCHECK_ERR:
                 For Each rowWork2 In gdtbTenpo.Rows
                     .mintTENPO = rowWork2("CD")
                     blnRet = gobjLASTSIIRE.Fnc最終仕入書込み()
+                    If blnRet = False Then
+                        Return False
+                    End If
 
                 Next
             End With
@@ -1691,7 +1698,7 @@ UpCHECK_ERR:
                         End If
 
                         If MakeIndex(strDestFile) <> 0 Then
-                            Exit Do
+                            Return False
                         End If
                         stmWriter = New StreamWriter(strDestFile, True, System.Text.Encoding.UTF8)
                         stmWriter.NewLine = vbCrLf

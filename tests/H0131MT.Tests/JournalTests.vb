@@ -35,11 +35,17 @@ Public Class JournalTests
     End Sub
 
     <Fact>
-    Public Sub AJournalLineTooShortToCutKeepsItsSource()
+    Public Sub AJournalThatCannotBeAppendedKeepsItsSource()
         Using run As New ProgramRun()
+            ' a line too short to cut, and lines for a monthly file whose index cannot be made
             run.WriteFile("0003-JOURNAL.TXT", "20261201000420100")
+            Directory.CreateDirectory(run.Janal)
+            File.WriteAllText(Path.Combine(run.Janal, "202611-K1T00001R001.JNL"), "bad line" & vbCrLf)
+            run.WriteFile("0004-JOURNAL.TXT", Journal("20261130", 1))
             Assert.Equal(0, run.Run())
             Assert.True(File.Exists(Path.Combine(run.RegisterDir(), "0003-REN-JOURNAL.TXT")))
+            Assert.True(File.Exists(Path.Combine(run.RegisterDir(), "0004-REN-JOURNAL.TXT")))
+            Assert.Equal({"bad line"}, Jnl(run, "202611"))
         End Using
     End Sub
 

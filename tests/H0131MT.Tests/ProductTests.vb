@@ -12,14 +12,14 @@ Public Class ProductTests
     Public Sub TheFileLandsInTheProductMaster()
         Using run As New ProgramRun()
             run.Exec("INSERT INTO SYOHN (KAISYA, TENPO, CD, SCD, NM, BUMON, UKINS, SETDATE) VALUES (1, 1, 1002, 0, 'OLD', 3, 999, 20200101)")
-            Dim lines = {"区分" & vbTab & "削除", ProgramRun.Syohin("1001"), ProgramRun.Syohin("1002", "カレー", costIn:="220", priceIn:="540", priceEx:="480")}
+            Dim lines = {"区分" & vbTab & "削除", ProgramRun.Syohin("1001", priceEx:=""), ProgramRun.Syohin("1002", "カレー", costIn:="220", priceIn:="540", priceEx:="480")}
             run.WriteFile("RestSyohin.txt", lines)
             Assert.Equal(0, run.Run())
 
             Dim added = Row(run, "SELECT * FROM SYOHN WHERE CD = 1001")
             Assert.Equal({1, 1, "ラーメン", 10, 2, 1, 20261201, 0, 7, "H0131MT"},
                          {added("KAISYA"), added("TENPO"), added("NM"), added("BUMON"), added("TAXNO"), added("TAXNO_D"), added("SETDATE"), added("DELDATE"), added("TNMTNO"), added("PGMID")})
-            ' 324 with 8 % in it is 300 without; the cost 110 with the department's 10 % is 100
+            ' 324 with 8 % in it is 300 without (the empty 税抜売価 is worked out); the cost 110 with the department's 10 % is 100
             Assert.Equal({324D, 300D, 110D, 100D}, {added("UKINS"), added("UKIN"), added("DKINS"), added("DKIN")})
 
             Dim changed = Row(run, "SELECT * FROM SYOHN WHERE CD = 1002")
@@ -44,16 +44,29 @@ Public Class ProductTests
     Public Sub BadLinesGoToTheErrorFileWithTheirItems()
         Using run As New ProgramRun()
             run.WriteFile("RestSyohin.txt", ProgramRun.Syohin("2001", name:=""), ProgramRun.Syohin("2002"),
-                          ProgramRun.Syohin("2003", rate1:="7"), ProgramRun.Syohin("2004", deleted:="2"))
+                          ProgramRun.Syohin("2003", rate1:="7"), ProgramRun.Syohin("2004", deleted:="2"),
+                          ProgramRun.Syohin("2005", name:=New String("ラ"c, 101)))
             Assert.Equal(0, run.Run())
 
             Assert.Equal({2002L}, run.Query("SELECT CD FROM SYOHN").Rows.Cast(Of DataRow).Select(Function(r) r("CD")))
             Dim errors = File.ReadAllLines(Path.Combine(run.RegisterDir(), "BackUP", "E_" & Date.Now.ToString("yyMMdd") & "REN-RestSyohin.txt"), ProgramRun.SJIS)
-            Assert.Equal(3, errors.Length)
+            Assert.Equal(4, errors.Length)
             Assert.StartsWith(ProgramRun.Syohin("2001", name:=""), errors(0))
             Assert.EndsWith("エラー項目：商品名", errors(0))
             Assert.EndsWith("エラー項目：税コード1の税率不正", errors(1))
             Assert.EndsWith("エラー項目：削除フラグ", errors(2))
+            ' a name longer than the column: the database refuses the line
+            Assert.StartsWith(ProgramRun.Syohin("2005", name:=New String("ラ"c, 101)), errors(3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALineThatStopsTheFileKeepsItAndLogsTheFailure()
+        Using run As New ProgramRun()
+            run.WriteFile("RestSyohin.txt", ProgramRun.Syohin("2101"), ProgramRun.Syohin("2102", supplier:=""), ProgramRun.Syohin("2103"))
+            Assert.Equal(0, run.Run())
+            Assert.True(File.Exists(Path.Combine(run.RegisterDir(), "REN-RestSyohin.txt")))
+            Assert.Contains("▲Update Syohn Failure", File.ReadAllText(Path.Combine(run.Root, "LOG", run.Today & "_H0131MT.LOG")))
         End Using
     End Sub
 

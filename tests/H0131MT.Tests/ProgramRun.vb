@@ -70,8 +70,8 @@ Public Class ProgramRun
     ''' <summary>A line of RestSyohin.txt: 21 tab-separated fields.</summary>
     Public Shared Function Syohin(code As String, Optional name As String = "ラーメン", Optional deleted As String = "0",
                                   Optional costIn As String = "110", Optional priceIn As String = "324", Optional priceEx As String = "0",
-                                  Optional rate1 As String = "8") As String
-        Return String.Join(vbTab, {"1", deleted, code, "0", "10", "0", "0", "5", "0", "0", costIn, priceEx, priceIn, "20261201",
+                                  Optional rate1 As String = "8", Optional supplier As String = "5") As String
+        Return String.Join(vbTab, {"1", deleted, code, "0", "10", "0", "0", supplier, "0", "0", costIn, priceEx, priceIn, "20261201",
                                    name, "ﾗｰﾒﾝ", "0", rate1, "0", "0", "0"})
     End Function
 
