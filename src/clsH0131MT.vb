@@ -54,7 +54,7 @@ Public Class clsH0131MT
         sw.Close()
     End Sub
 
-    '@@NOTE@@: ************************************************************************************************
+    '************************************************************************************************
     '*     関数名  : FncH0131MTXML初期設定_READ
     '*
     '*     機能    : H0131MTクラス : Xml 設定データを読込む
@@ -63,7 +63,7 @@ Public Class clsH0131MT
     '*               False : 失敗
     '*     備考    : 全ての取得項目を返します。必要な項目をキャストで取得して下さい。
     '*
-    '@@NOTE@@: ************************************************************************************************
+    '************************************************************************************************
     Public Function FncH0131MTXML初期設定_READ() As Boolean
         ' Returns only True: a missing or unreadable file ends the whole process with End, so
         ' callers never get False.
@@ -120,7 +120,7 @@ Public Class clsH0131MT
     Public H0103MTXml初期設定 As XmlData = Nothing
     Dim H0103MTserializer As New System.Xml.Serialization.XmlSerializer(GetType(XmlData))  'XmlSerializerオブジェクト作成
 
-    '@@NOTE@@: ************************************************************************************************
+    '************************************************************************************************
     '*     関数名  : FncH0103MTXML初期設定_READ
     '*
     '*     機能    : H0103MTクラス : Xml 設定データを読込む
@@ -129,7 +129,7 @@ Public Class clsH0131MT
     '*               False : 失敗
     '*     備考    : 全ての取得項目を返します。必要な項目をキャストで取得して下さい。
     '*
-    '@@NOTE@@: ************************************************************************************************
+    '************************************************************************************************
     Public Function FncH0103MTXML初期設定_READ() As Boolean
         ' Returns only True, as above; any failure ends the process instead of returning False.
         Dim sr As System.IO.StreamReader
