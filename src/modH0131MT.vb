@@ -143,8 +143,6 @@ Module modH0131MT
     Sub Main()
         Dim blnSAVE As Boolean
         Dim lngREGCnt As Long
-        Dim str配下フォルダー As String
-        Dim str受信ファイル As String
         Dim str新ファイル名 As String
         Dim str入力フォルダー As String
         Dim strMsg As String = ""
@@ -232,7 +230,6 @@ Module modH0131MT
             str入力フォルダー = str入力フォルダー & "\KAISYA" & g受信ファイル(lngREGCnt).lngKAISYA
             str入力フォルダー = str入力フォルダー & "\TEN" & Format(g受信ファイル(lngREGCnt).lngTENPO, "00000")
             str入力フォルダー = str入力フォルダー & "\REG" & Format(g受信ファイル(lngREGCnt).lngREGNO, "000")
-            str受信ファイル = str入力フォルダー & "\RestSyohin.txt"
 
             mstrフルパス受信ファイル名 = str入力フォルダー & "\RestSyohin.txt"
             str新ファイル名 = str入力フォルダー & "\REN-RestSyohin.txt"
@@ -253,7 +250,6 @@ Module modH0131MT
             str入力フォルダー = str入力フォルダー & "\KAISYA" & g受信ファイル(lngREGCnt).lngKAISYA
             str入力フォルダー = str入力フォルダー & "\TEN" & Format(g受信ファイル(lngREGCnt).lngTENPO, "00000")
             str入力フォルダー = str入力フォルダー & "\REG" & Format(g受信ファイル(lngREGCnt).lngREGNO, "000")
-            str受信ファイル = str入力フォルダー & "\REN-RestSyohin.txt"
 
             mstrフルパス受信ファイル名 = str入力フォルダー & "\REN-RestSyohin.txt"
 
@@ -376,11 +372,9 @@ Module modH0131MT
     Private Sub sbGet_REGMF()
         Dim strSQL As String
         Dim rowDB As DataRow
-        Dim iCnt As Integer
         Dim lngRecCnt As Long
         strSQL = ""
         '
-        iCnt = 0
         lngRecCnt = 0
         strSQL = strSQL & " select "
         strSQL = strSQL & "  NVL(KAISYA       ,0 ) AS KAISYA"
@@ -462,9 +456,6 @@ Module modH0131MT
         Dim lngRITU1 As Long
         Dim lngRITU2 As Long
         Dim lngZDATE As Long
-        Dim strSQL As String = ""
-        Dim intCnt As Integer = 0
-        Dim lngRecCnt As Long = 0
 
         '--------------------------------------------------------------------------------
         'START: 税抜き計算
@@ -626,9 +617,7 @@ Module modH0131MT
     Private Function fcデータ保存() As Boolean
         Dim stmWriter As System.IO.StreamWriter = Nothing
         Dim strTemp As String
-        Dim intCnt As Integer
 
-        intCnt = 0
         fcデータ保存 = False
 
         If Dir(mstr保存フォルダ名, FileAttribute.Directory) = "" Then
@@ -642,7 +631,6 @@ Module modH0131MT
                 Do Until stmReader.EndOfStream
                     strTemp = stmReader.ReadLine()
                     stmWriter.WriteLine(strTemp)
-                    intCnt = intCnt + 1
                 Loop
             End Using
 
@@ -658,10 +646,8 @@ Module modH0131MT
 
     End Function
     Private Function fc商品マスター更新() As Boolean
-        Dim strRet As String
         Dim stmWriter As System.IO.StreamWriter = Nothing
         Dim strTemp As String
-        Dim lngRecCnt As Long
         Dim blnOK As Boolean
         Dim strLine As String
         Dim fiLogInfo As FileInfo
@@ -738,12 +724,8 @@ Module modH0131MT
         On Error GoTo UpCHECK_ERR
 
 
-        Dim strTemp As String
         Dim strChkStr As String
         Dim dblTemp As Long
-        Dim rowDB As DataRow
-        Dim rowTen As DataRow
-        Dim lngTaxRate As Long
 
         fc項目チェック = False
         mstrError = ""
@@ -1123,8 +1105,6 @@ UpCHECK_ERR:
     End Sub
     Private Function sb商品新規() As Boolean
         Dim blnRet As Boolean
-        Dim rowDB As DataRow
-        Dim strSQL As String
 
 
         Call sb商品項目セット()
@@ -1169,11 +1149,7 @@ UpCHECK_ERR:
         Dim blnRet As Boolean
         Dim intCnt As Integer
         Dim dblTemp As Double
-        Dim fc商品テーブル更新ret As Boolean = False
-        Dim strChr As String
-        Dim rowNEW As DataRow
         Dim rowWork2 As DataRow
-        Dim rowDB As DataRow
         Dim strRet As String
 
         If mbln部門変換 Then
@@ -1194,8 +1170,6 @@ UpCHECK_ERR:
 
             End If
         End If
-
-        strChr = ""
 
         If mtypRestSyohn.var税込売価 <> 0 And
            Val(mtypRestSyohn.var税抜売価) = 0 Then
@@ -1359,7 +1333,6 @@ UpCHECK_ERR:
     Public Function Pfc四捨五入(ByVal dbl数値 As Double, _
                                 ByVal int少数部桁数 As Integer) As Double
         Dim dbl乗数 As Double
-        Dim lngWork As Long
         Dim ret As Double
 
         dbl乗数 = 10 ^ int少数部桁数
@@ -1382,7 +1355,6 @@ UpCHECK_ERR:
     Public Function Pfc切り捨て(ByVal dbl数値 As Double, _
                                 ByVal int少数部桁数 As Integer) As Double
         Dim dbl乗数 As Double
-        Dim lngWork As Long
 
         dbl乗数 = 10 ^ int少数部桁数
 
@@ -1404,7 +1376,6 @@ UpCHECK_ERR:
     Public Function Pfc切り上げ(ByVal dbl数値 As Double, _
                                 ByVal int少数部桁数 As Integer) As Double
         Dim dbl乗数 As Double
-        Dim lngWork As Long
 
         dbl乗数 = 10 ^ int少数部桁数
 
@@ -1435,7 +1406,6 @@ UpCHECK_ERR:
                          ByVal strMessage As String)
 
         Dim strLogFileFullPath As String    'ログファイルのフルパス
-        Dim sw As StreamWriter              'ログ書き込み用
 
         strLogFileFullPath = gstrIniLOG_PATH & "\" & Today.ToString("yyyyMMdd_") & My.Application.Info.AssemblyName & ".LOG"
 
@@ -1504,7 +1474,6 @@ UpCHECK_ERR:
 
 #Region "部門から、税コード取出"
     Private Function fncGetBumonName(ByRef intBumon As Integer) As String
-        Dim blnRet As Boolean
         Dim strRet As String
 
         strRet = ""
@@ -1524,7 +1493,6 @@ UpCHECK_ERR:
     Private Function FncGetTaxCode(ByVal lngTaxRate As Long) As String
         Dim blnRet As Boolean
         Dim strSQL As String
-        Dim rowDB As DataRow
         Dim lngTaxCode As Long = 0
 
         strSQL = Nothing
@@ -1560,7 +1528,6 @@ UpCHECK_ERR:
 
         Dim blnRet As Boolean
         Dim strSQL As String
-        Dim rowDB As DataRow
         Dim lngTaxRate As Long = 0
 
         strSQL = Nothing
@@ -1594,21 +1561,12 @@ UpCHECK_ERR:
 
     Private Sub Syori_PosJournal(ByVal str入力フォルダー名 As String, _
     ByVal str会社 As String, ByVal str店 As String, ByVal strレジ As String)
-        Dim intZero As Integer = 0
-        Dim strFile As String = ""
-        Dim blnDir As Boolean = False
-
         Try
             If System.IO.Directory.Exists(str入力フォルダー名) = False Then Exit Sub
 
-            Dim fi As System.IO.FileInfo
             Dim strFullFile As String
-            Dim strFile_Up As String
             For Each strFullFile In My.Computer.FileSystem.GetFiles(str入力フォルダー名)
 
-                fi = My.Computer.FileSystem.GetFileInfo(strFullFile)
-                strFile_Up = fi.Name.ToUpper()
-                blnDir = False
                 Call Syori_Janal(strFullFile,
                                     str入力フォルダー名, str会社, str店, strレジ)
             Next
@@ -1674,7 +1632,6 @@ UpCHECK_ERR:
         Dim strDestFile As String = ""              'ジャーナルファイル名
         Dim strSerchKey As String = ""           '年月日序数の検索キー
         Dim stmWriter As System.IO.StreamWriter = Nothing       'ジャーナルWRITE
-        Dim blnOK As Boolean = False                    '
         Dim strWorkDestFile As String = ""              '
         Dim iCnt As Integer = 0
 
