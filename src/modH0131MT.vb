@@ -402,7 +402,7 @@ Module modH0131MT
         strSQL = strSQL & "    where  NVL(TANMATU ,' ') = 'MATE' "
         strSQL = strSQL & "      AND  NVL(OPEN_SW ,0) = 0 "
         If gobjH0131MT.H0103MTXml初期設定.XmlKaisya <> "0" Then
-            strSQL = strSQL & "   AND KAISYA = " & gintIni会社.ToString
+            strSQL = strSQL & "   AND KAISYA = " & gintIni会社
         End If
 
         strSQL = strSQL & " order by KAISYA, TENPO, CD "
@@ -411,7 +411,7 @@ Module modH0131MT
             For Each rowDB In gobjRegMF.mDBTable.Rows
                 lngRecCnt = lngRecCnt + 1
                 ReDim Preserve g受信ファイル(lngRecCnt)
-                g受信ファイル(lngRecCnt).setudt受信(rowDB("KAISYA").ToString, rowDB("TENPO").ToString, rowDB("CD").ToString)
+                g受信ファイル(lngRecCnt).setudt受信(rowDB("KAISYA"), rowDB("TENPO"), rowDB("CD"))
             Next
         End If
 
@@ -469,10 +469,10 @@ Module modH0131MT
 
         If clsT.fnc税_get Then  'データあり
 
-            mintHASU = clsT.mudtTAXMF(0).mintHASU.ToString       '端数
-            lngRITU1 = clsT.mudtTAXMF(0).mdecRITU1.ToString
-            lngRITU2 = clsT.mudtTAXMF(0).mdecRITU2.ToString
-            lngZDATE = clsT.mudtTAXMF(0).mintZDATE.ToString
+            mintHASU = clsT.mudtTAXMF(0).mintHASU       '端数
+            lngRITU1 = clsT.mudtTAXMF(0).mdecRITU1
+            lngRITU2 = clsT.mudtTAXMF(0).mdecRITU2
+            lngZDATE = clsT.mudtTAXMF(0).mintZDATE
 
             mlngZDATE = lngZDATE
             '税率変更日より後の場合
@@ -1675,7 +1675,7 @@ UpCHECK_ERR:
                 Loop
             End Using
             AppendJanal = True
-            Write_Log("AppendJanal", "◎Append Success " & strSocFile & " 件数 = " & iCnt.ToString)
+            Write_Log("AppendJanal", "◎Append Success " & strSocFile & " 件数 = " & iCnt)
         Catch ex As Exception
             Write_Log("AppendJanal", "■Append Failure " & strSocFile & "  " & ex.Message)
         Finally
