@@ -893,7 +893,7 @@ Module modH0131MT
         If mtypRestSyohn.var税コード原価の税率 = "0" OrElse _
                 mtypRestSyohn.var税コード原価の税率 = "" Then
             If mtypRestSyohn.var部門コード <> "" Then
-                mtypRestSyohn.var税コード原価の税率 = fncGetBumonName(mtypRestSyohn.var部門コード)
+                mtypRestSyohn.var税コード原価の税率 = fncGetBumonTaxCode(mtypRestSyohn.var部門コード)
             End If
         Else
             dblTemp = FncGetTaxCode(mtypRestSyohn.var税コード原価の税率)
@@ -1103,7 +1103,7 @@ UpCHECK_ERR:
 
 
     End Sub
-    Private Function sb商品新規() As Boolean
+    Private Function fc商品新規() As Boolean
         Dim blnRet As Boolean
 
 
@@ -1121,7 +1121,7 @@ UpCHECK_ERR:
         Return blnRet
     End Function
 
-    Private Function sb商品更新() As Boolean
+    Private Function fc商品更新() As Boolean
         Dim blnRet As Boolean
 
         Call sb商品項目セット()
@@ -1233,12 +1233,12 @@ UpCHECK_ERR:
                 blnRet = .fnc商品_get()
                 If blnRet = False Then
 
-                    blnRet = sb商品新規()
+                    blnRet = fc商品新規()
                     strRet = "Insert"
 
                 Else        '既存データあり
 
-                    blnRet = sb商品更新()
+                    blnRet = fc商品更新()
                     strRet = "Update"
 
                 End If
@@ -1473,7 +1473,7 @@ UpCHECK_ERR:
     End Sub
 
 #Region "部門から、税コード取出"
-    Private Function fncGetBumonName(ByRef intBumon As Integer) As String
+    Private Function fncGetBumonTaxCode(ByRef intBumon As Integer) As String
         Dim strRet As String
 
         strRet = ""
