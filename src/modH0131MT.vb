@@ -599,18 +599,18 @@ Module modH0131MT
     End Sub
 
 
-    Private Function fc税抜価格計算(ByVal lngKIN As Double, ByVal intSKETA As Integer, intRisu As Integer) As Double
+    Private Function fc税抜価格計算(ByVal dblKIN As Double, ByVal intSKETA As Integer, intTaxCode As Integer) As Double
         Dim dbl消費税 As Double
         Dim dbl税抜金額 As Double
 
-        Dim lngTaxRate As Long = FncGetTaxRate(intRisu)
+        Dim lngTaxRate As Long = FncGetTaxRate(intTaxCode)
 
-        dbl消費税 = lngKIN * lngTaxRate
+        dbl消費税 = dblKIN * lngTaxRate
         dbl消費税 = dbl消費税 / (100 + lngTaxRate)
 
         '消費税の端数処理
         dbl消費税 = Pfc端数処理(mint原価率計算パラメータ, dbl消費税, intSKETA)
-        dbl税抜金額 = lngKIN - dbl消費税
+        dbl税抜金額 = dblKIN - dbl消費税
 
         Return dbl税抜金額
     End Function
@@ -725,7 +725,7 @@ Module modH0131MT
 
 
         Dim strChkStr As String
-        Dim dblTemp As Long
+        Dim lngTaxCode As Long
 
         fc項目チェック = False
         mstrError = ""
@@ -888,7 +888,7 @@ Module modH0131MT
 
 
         '税コード原価の税率
-        dblTemp = 0
+        lngTaxCode = 0
 
         If mtypRestSyohn.var税コード原価の税率 = "0" OrElse _
                 mtypRestSyohn.var税コード原価の税率 = "" Then
@@ -896,14 +896,14 @@ Module modH0131MT
                 mtypRestSyohn.var税コード原価の税率 = fncGetBumonTaxCode(mtypRestSyohn.var部門コード)
             End If
         Else
-            dblTemp = FncGetTaxCode(mtypRestSyohn.var税コード原価の税率)
-            If dblTemp = 0 Then
+            lngTaxCode = FncGetTaxCode(mtypRestSyohn.var税コード原価の税率)
+            If lngTaxCode = 0 Then
                 If mstrError <> "" Then
                     mstrError = mstrError & ","
                 End If
                 mstrError = mstrError & "税コード原価の税率不正"
             Else
-                mtypRestSyohn.var税コード原価の税率 = dblTemp
+                mtypRestSyohn.var税コード原価の税率 = lngTaxCode
             End If
         End If
 
@@ -913,14 +913,14 @@ Module modH0131MT
             End If
             mstrError = mstrError & "税コード1の税率"
         Else
-            dblTemp = FncGetTaxCode(mtypRestSyohn.var税コード1の税率)
-            If dblTemp = 0 Then
+            lngTaxCode = FncGetTaxCode(mtypRestSyohn.var税コード1の税率)
+            If lngTaxCode = 0 Then
                 If mstrError <> "" Then
                     mstrError = mstrError & ","
                 End If
                 mstrError = mstrError & "税コード1の税率不正"
             Else
-                mtypRestSyohn.var税コード1の税率 = dblTemp
+                mtypRestSyohn.var税コード1の税率 = lngTaxCode
             End If
         End If
 
@@ -934,14 +934,14 @@ Module modH0131MT
                 mstrError = mstrError & "税コード2の税率"
             End If
         Else
-            dblTemp = FncGetTaxCode(mtypRestSyohn.var税コード2の税率)
-            If dblTemp = 0 Then
+            lngTaxCode = FncGetTaxCode(mtypRestSyohn.var税コード2の税率)
+            If lngTaxCode = 0 Then
                 If mstrError <> "" Then
                     mstrError = mstrError & ","
                 End If
                 mstrError = mstrError & "税コード2の税率不正"
             Else
-                mtypRestSyohn.var税コード2の税率 = dblTemp
+                mtypRestSyohn.var税コード2の税率 = lngTaxCode
             End If
         End If
 
@@ -977,13 +977,13 @@ UpCHECK_ERR:
     End Function
 
     Private Function fc全角を含む文字か(ByVal Value As String) As Boolean
-        Dim strLen As Long
-        Dim intByte As Long
+        Dim lngLen As Long
+        Dim lngByte As Long
 
-        strLen = Len(Value)
-        intByte = System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(Value)
+        lngLen = Len(Value)
+        lngByte = System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(Value)
 
-        If strLen <> intByte Then
+        If lngLen <> lngByte Then
             '全角文字を含む
             fc全角を含む文字か = True
         End If
@@ -1432,7 +1432,7 @@ UpCHECK_ERR:
     '   備　考：
     '----------------------------------------------------------------
     Public Sub DeleteOldyyyyMMddFile(strSerchDir As String, strFileType As String, intOldyyyyMMdd As Integer)
-        Dim lngStart As Integer
+        Dim intStart As Integer
         Dim strTypeRemovedStar As String
 
         strTypeRemovedStar = strFileType.Replace("*", "")
@@ -1446,10 +1446,10 @@ UpCHECK_ERR:
         Dim strFoundFileFullPath As String
         For Each strFoundFileFullPath In My.Computer.FileSystem.GetFiles(strSerchDir, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, strFileType)
             fi = My.Computer.FileSystem.GetFileInfo(strFoundFileFullPath)
-            lngStart = fi.Name.IndexOf(strTypeRemovedStar)
+            intStart = fi.Name.IndexOf(strTypeRemovedStar)
             '"yyyyMMdd_"で始まるファイルを検索
-            If lngStart >= 8 Then
-                If IsNumeric(fi.Name.Substring(0, lngStart)) Then
+            If intStart >= 8 Then
+                If IsNumeric(fi.Name.Substring(0, intStart)) Then
                     If CInt(Val(fi.Name.Substring(0, 8))) < intOldyyyyMMdd Then
                         My.Computer.FileSystem.DeleteFile(strFoundFileFullPath)
                     End If
@@ -1695,7 +1695,7 @@ UpCHECK_ERR:
         Dim i As Integer = 0
         Dim strKey As String = ""
         Dim lngFileSize As Long
-        Dim lngLineCnt As Integer
+        Dim intLineCnt As Integer
 
         If Not System.IO.File.Exists(strFileName) Then     'ファイルのみ
             ReDim mlngKey(-1)
@@ -1704,8 +1704,8 @@ UpCHECK_ERR:
             '書き込みがある場合は読み取り専用を解除
             File.SetAttributes(strFileName, File.GetAttributes(strFileName) And Not FileAttributes.ReadOnly)
             lngFileSize = My.Computer.FileSystem.GetFileInfo(strFileName).Length
-            lngLineCnt = lngFileSize \ C_RecSize_JANAL  'レコード数設定
-            ReDim mlngKey(0 To lngLineCnt - 1)          'ファイルに含まれる年月日序数をキーにする
+            intLineCnt = lngFileSize \ C_RecSize_JANAL  'レコード数設定
+            ReDim mlngKey(0 To intLineCnt - 1)          'ファイルに含まれる年月日序数をキーにする
         End If
 
         Try
